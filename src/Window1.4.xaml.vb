@@ -262,7 +262,7 @@ Partial Public Class Window1
 
     Public Sub DownloadThread(ByVal freeSlot As Integer, ByVal VideoCode As String, ByVal pageURL As String, ByVal SaveAs As String, ByVal Artist As String, ByVal SongTitle As String, ByVal VideoTitle As String)
 
-        Dim t As New Thread(AddressOf MyDownload(freeSlot).StartDownload)
+        Dim t As New Thread(AddressOf MyDownload(freeSlot).DownloadSegmented)
         MyDownload(freeSlot).Serial = Serial
         MyDownload(freeSlot).VideoCode = VideoCode
         MyDownload(freeSlot).pageURL = pageURL

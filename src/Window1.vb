@@ -497,6 +497,27 @@ L0:
         Public SaveAs
         Public Success = True
         Public prog_dir = AppDomain.CurrentDomain.BaseDirectory
+
+        'Thread body: fetches bytes StartByte..EndByte of URL into the file SaveAs
+        Public Sub DownloadRange()
+            Try
+                Dim Request As HttpWebRequest = HttpWebRequest.Create(URL)
+                Request.AddRange(StartByte, EndByte)
+                Using Response As WebResponse = Request.GetResponse(), ReadStream As Stream = Response.GetResponseStream(), WriteStream As New FileStream(SaveAs, FileMode.Create)
+                    Dim buffer(65535) As Byte
+                    Dim count As Integer = ReadStream.Read(buffer, 0, buffer.Length)
+                    'a removed download or a closing window sets Success to False
+                    Do While count > 0 And Success
+                        WriteStream.Write(buffer, 0, count)
+                        BytesRead += count
+                        count = ReadStream.Read(buffer, 0, buffer.Length)
+                    Loop
+                End Using
+            Catch ex As Exception
+                Success = False
+            End Try
+            isRunning = False
+        End Sub
     End Class
 
 
