@@ -366,6 +366,8 @@ Partial Public Class Window1
         stopMp3()
         Dim i
         For i = 1 To downloadUrlArray.Length - 1
+            'each removal leaves one row fewer than the loop counted
+            If i >= downloadUrlArray.Length Then Exit For
             If DownCompleted(i) Then
                 removeFromDownList(i)
                 If downloadUrlArray.Length = 1 Then
