@@ -30,8 +30,7 @@ Namespace HundredMilesSoftware.UltraID3Lib
         Public Sub Read(ByVal path As String)
             fileName = path
             Using file As TagLib.File = TagLib.File.Create(path)
-                Dim tag As TagLib.Tag = file.GetTag(TagLib.TagTypes.Id3v2, False)
-                If tag Is Nothing Then tag = New TagLib.Id3v2.Tag()
+                Dim tag As TagLib.Tag = file.GetTag(TagLib.TagTypes.Id3v2, True)
                 ID3v23Tag.Artist = If(tag.FirstPerformer, "")
                 ID3v23Tag.Title = If(tag.Title, "")
                 ID3v23Tag.Album = If(tag.Album, "")
@@ -65,7 +64,6 @@ Namespace HundredMilesSoftware.UltraID3Lib
                 Next
                 file.Save()
             End Using
-            ID3v23Tag.Frames.Pictures.Clear()
         End Sub
     End Class
 
