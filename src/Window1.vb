@@ -120,7 +120,7 @@ Partial Public Class Window1
                     isCompleted = True
                     Dim totalBytesRead As Double = 0
                     For i = 0 To NumParts
-                        If t(i).ThreadState = Threading.ThreadState.Running Then isCompleted = False
+                        If t(i).IsAlive Then isCompleted = False
                         totalBytesRead += dr(i).BytesRead
                         If dr(i).Success = False Then Success = False
                     Next
