@@ -16,8 +16,8 @@ Partial Public Class Window1
 
     Private Sub addToiTunesCB_Checked(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles addToiTunesCB.Checked
         If Not (addToiTunesCB.IsChecked And addToiTunesMenu.IsChecked).GetValueOrDefault() Then
+            Dim loading As New iTunesLoading
             Try
-                Dim loading As New iTunesLoading
                 loading.Show()
                 Dim myITunesApp As New iTunesLib.iTunesApp
 
@@ -25,6 +25,7 @@ Partial Public Class Window1
                 addToiTunesMenu.IsChecked = True
                 loading.Close()
             Catch ex As Exception
+                loading.Close()
                 MsgBox("Cannot find iTunes on your computer. Make sure you have the latest version of iTunes installed.")
                 addToiTunesCB.IsChecked = False
                 addToiTunesMenu.IsChecked = False
@@ -158,7 +159,7 @@ Partial Public Class Window1
             Dim binReader As New FileStream("settings.txt", FileMode.Open, FileAccess.Read)
             Dim trgStream As New StreamReader(binReader)
 
-            If trgStream.ReadLine <> "MelraRo 1.0" Then MsgBox("Wrong settings file. Using defaults.") : Exit Sub
+            If trgStream.ReadLine <> "MelraRo 1.0" Then MsgBox("Wrong settings file. Using defaults.") : trgStream.Close() : Exit Sub
 
             Dim saveFolder As String = trgStream.ReadLine
             If Directory.Exists(saveFolder) Then SaveFolderTB.Text = saveFolder

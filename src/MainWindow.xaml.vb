@@ -41,7 +41,7 @@ Partial Public Class Window1
         If foundVFormat = -1 Then foundVFormat = searchArray(videoArray, "5")
         If foundVFormat = -1 Then foundVFormat = searchArray(videoArray, "38")
         If foundVFormat = -1 Then foundVFormat = searchArray(videoArray, "18")
-        If foundVFormat = -1 Then foundVFormat = videoArray(0)
+        If foundVFormat = -1 Then foundVFormat = 0
 
         videoFormat = foundVFormat
         Return videoFormat
@@ -88,6 +88,7 @@ Partial Public Class Window1
         ' Blocks until the conversion ends. Callers open the output file straight after this
         ' returns.
         Process.WaitForExit()
+        Process.Close()
     End Sub
 
     Function getAudioFormat(ByVal i As Integer) As String
@@ -134,10 +135,15 @@ Partial Public Class Window1
                 ' disposed and the cover file deleted right after. Disposing first is needed, or
                 ' the open stream would block the delete.
                 bmi.CacheOption = BitmapCacheOption.OnLoad
-                bmi.EndInit()
-                bmi.Freeze()
+                Try
+                    bmi.EndInit()
+                    bmi.Freeze()
+                    DownAlbumCover(pathin).Source = bmi
+                Catch ex As Exception
+                    ' A cover that can't be decoded gives way to the default one.
+                    DownAlbumCover(pathin).Source = New BitmapImage(New Uri(AppPath & "default-cdcover.jpg"))
+                End Try
                 bmi.StreamSource.Dispose()
-                DownAlbumCover(pathin).Source = bmi
                 System.IO.File.Delete(MyDownload(slot).AlbumCoverURL)
             Else
                 DownAlbumCover(pathin).Source = New BitmapImage(New Uri(AppPath & "default-cdcover.jpg"))
@@ -152,12 +158,15 @@ Partial Public Class Window1
     End Sub
     '/////////////////////////////////////////////  PREVIEW AUDIO
     Sub FileDownloadComplete(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
-        ' Any failure moves on to the next statement. playMp3 is still called if the conversion or
-        ' the delete fails.
+        ' Any failure moves on to the next statement. playMp3 is still called if the conversion
+        ' fails, but the earlier preview.mp3 is gone by then, so nothing stale is played.
         On Error Resume Next
         ' An empty previewURL means the preview was stopped. Completion still fires after
         ' CancelAsync, so this exits before converting.
         If previewURL = "" Then Exit Sub
+        ' A failed download has nothing to convert. The cancel past ~1 MB is no failure.
+        If e.Error IsNot Nothing And Not e.Cancelled Then Exit Sub
+        My.Computer.FileSystem.DeleteFile("preview.mp3")
         ConvertAudio("preview.flv", "preview.mp3", ".mp3")
         My.Computer.FileSystem.DeleteFile("preview.flv")
         Dim slot As Integer
@@ -293,7 +302,7 @@ Partial Public Class Window1
             ResultsScrollViewer.ScrollToLeftEnd()
             ResultsStackPanel.Children.Clear()
 
-            ' startIndex moves in steps of 20: 0 gives "Page 1" and 20 gives "Page 2".
+            ' The page number counts 20 results a page: startIndex 0 gives "Page 1".
             PageLb.Content = "Page " & CInt(startIndex / 20) + 1
 
             Dim xmlRES As New XmlDocument

@@ -30,12 +30,15 @@ Partial Public Class Window1
             Dim query As String = HttpUtility.UrlEncode(SearchBox.Text.ToLower())
             Dim youtubeApiKey As String = "YOUR_YOUTUBE_API_KEY"
             Dim youtubeApiUrl As String = "https://www.googleapis.com/youtube/v3/search?part=snippet&q=" & query & "&maxResults=" & defaultMaxResults & "&type=video&key=" & youtubeApiKey
+            ' Next and Back ask for the page by the token that the page before it gave.
+            If pageTokens.ContainsKey(startIndex) Then youtubeApiUrl &= "&pageToken=" & HttpUtility.UrlEncode(pageTokens(startIndex))
             Dim myWebClient As New WebClient
             Dim jsonString As String = myWebClient.DownloadString(youtubeApiUrl)
             Dim myJavaScriptSerializer As New JavaScriptSerializer
             Dim jsonObject As Dictionary(Of String, Object) = myJavaScriptSerializer.DeserializeObject(jsonString)
 
             Dim itemsArray As Object = jsonObject("items")
+            If jsonObject.ContainsKey("nextPageToken") Then pageTokens(startIndex + defaultMaxResults) = jsonObject("nextPageToken")
             Dim i As Integer = startIndex
             Dim itemsArrayMax As Object
             ' ReDim bounds are inclusive and the old arrays are dropped. With startIndex 50 the
@@ -188,8 +191,9 @@ Partial Public Class Window1
                 MessageBox.Show("No results found. Try a different search.")
             End If
 
-            ' A page with fewer than 50 items is treated as the last, so Next is disabled.
-            If itemsArray.Length < defaultMaxResults Then
+            ' A page with fewer than 50 items, or with no token for a next page, is treated as the
+            ' last, so Next is disabled.
+            If itemsArray.Length < defaultMaxResults Or Not jsonObject.ContainsKey("nextPageToken") Then
                 NextBt.IsEnabled = False
             Else
 

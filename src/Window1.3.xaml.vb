@@ -181,22 +181,22 @@ Partial Public Class Window1
 
     Private Sub editFilename(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim id = sender.Tag
-        ' Errors are ignored so a failed move still lets the stored path follow the new text.
+        ' A failed move puts the file's name back in the box, so the stored path stays on the file.
         On Error Resume Next 'it will have an error when people are renaming the file without finishing the download
         If DownCompleted(id) = True Then
             ' The True argument overwrites any file that already has the new name.
             My.Computer.FileSystem.MoveFile(DownPath(id), Path.GetDirectoryName(DownPath(id)) & "\" & sender.Text, True)
+            If Err.Number <> 0 Then sender.Text = Path.GetFileName(DownPath(id)) : Exit Sub
         End If
-        ' The path is updated whether or not the file was moved, so it always matches the text
-        ' box.
+        ' The path follows the text box: the file was moved, or it is not downloaded yet.
         DownPath(id) = Path.GetDirectoryName(DownPath(id)) & "\" & sender.Text
     End Sub
 
     Private Sub editID3Tag(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim id = sender.Tag
-        ' The comparison is case-sensitive, so ".MP3" is treated as another format and that box is
-        ' just cleared.
-        If System.IO.Path.GetExtension(DownPath(id)) <> ".mp3" Then
+        ' The comparison ignores case, so ".MP3" is an mp3 too. Any other format's box is just
+        ' cleared.
+        If System.IO.Path.GetExtension(DownPath(id)).ToLower() <> ".mp3" Then
             sender.Text = ""
         Else
             m_UltraID3.Read(DownPath(id))
@@ -265,7 +265,10 @@ Partial Public Class Window1
         ' A row counts as playing only when its button image source contains "stop.png".
         If (DirectCast(DownPlayBt(id).Content, Image).Source.ToString().IndexOf("stop.png") <> -1) Then
             stopMp3()
+            playMp3Id = -1
         End If
+        ' The playing row moves up with the rows below the removed one.
+        If playMp3Id > id Then playMp3Id -= 1
 
 
         ' Each later row's data moves up one slot. For example, removing row 1 of 4 copies rows 2
@@ -280,6 +283,11 @@ Partial Public Class Window1
             DownGrid(i).Background = DownGrid(i + 1).Background
             DownFilename(i).Background = DownFilename(i + 1).Background
             DownAlbumCover(i).Source = DownAlbumCover(i + 1).Source
+            DirectCast(DownPlayBt(i).Content, Image).Source = DirectCast(DownPlayBt(i + 1).Content, Image).Source
+            DownPlayBt(i).IsEnabled = DownPlayBt(i + 1).IsEnabled
+            DownTitle(i).IsEnabled = DownTitle(i + 1).IsEnabled
+            DownArtist(i).IsEnabled = DownArtist(i + 1).IsEnabled
+            DownAlbum(i).IsEnabled = DownAlbum(i + 1).IsEnabled
 
         Next
 

@@ -49,7 +49,7 @@ Partial Public Class Window1
         Dim ts As New TimeSpan
         ts = TimeSpan.FromSeconds(Seconds)
 
-        secsToTime = String.Format("{0:D}:{1:D2}", ts.Minutes, ts.Seconds)
+        secsToTime = String.Format("{0:D}:{1:D2}", CInt(Int(ts.TotalMinutes)), ts.Seconds)
     End Function
 
     'Sets progress percent in paint buttons and labels
@@ -73,6 +73,7 @@ Partial Public Class Window1
     End Sub
     Private Sub stopMp3()
         Bass.BASS_ChannelStop(chan)
+        Bass.BASS_StreamFree(chan)
     End Sub
 
 
@@ -153,14 +154,14 @@ Partial Public Class Window1
 
     End Sub
 
-    'Previous-Next Search Results buttons
+    'Previous-Next Search Results buttons, a page of 50 keyword results each
     Private Sub NextBt_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles NextBt.Click
-        startIndex += 20
+        startIndex += 50
         BackBt.IsEnabled = True
         searchSongs()
     End Sub
     Private Sub BackBt_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles BackBt.Click
-        startIndex -= 20
+        startIndex -= 50
         searchSongs()
         If startIndex < 20 Then BackBt.IsEnabled = False
     End Sub

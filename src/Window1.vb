@@ -95,7 +95,7 @@ Partial Public Class Window1
                 Dim SinglePartSize As Integer = Math.Ceiling(filesize / 5)
 
 
-                If filesize < 5 Then System.Windows.MessageBox.Show("File error or file too small.") : Return False
+                If filesize < 5 Then System.Windows.MessageBox.Show("File error or file too small.") : isDownloading = False : Return False
 
                 Dim dr(NumParts) As DownloadRangeClass
                 Dim t(NumParts) As Threading.Thread
@@ -144,6 +144,8 @@ Partial Public Class Window1
                 Return True
             Catch ex As Exception
                 MsgBox(ERROR_CONNECTION_MSG, vbCritical, "Network Error")
+                isDownloading = False
+                Return False
             End Try
 
         End Function
@@ -286,6 +288,7 @@ L0:
             Dim myStream As Stream = myWebClient.OpenRead(myUrl)
             Dim sr As New StreamReader(myStream)
             Dim myPage As String = sr.ReadToEnd()
+            sr.Close()
             Dim pos As Integer = myPage.IndexOf("Track results for")
 
 
@@ -293,6 +296,7 @@ L0:
             myStream = myWebClient.OpenRead(myUrl)
             sr = New StreamReader(myStream)
             myPage = sr.ReadToEnd()
+            sr.Close()
 
 
             If pos <> -1 Then SongTitle = FindInText(1, myPage, """og:title"" content=" & Chr(34), Chr(34))
@@ -305,6 +309,7 @@ L0:
             If pos <> -1 Then pos = myPage.IndexOf("byArtist")
             If pos <> -1 Then Artist = FindInText(pos, myPage, "itemprop=""name"" content=" & Chr(34), Chr(34))
 L0:
+            myWebClient.Dispose()
         End Sub
 
         Function removeTextInside(ByVal s As String, ByVal d1 As String, ByVal d2 As String) As String
@@ -367,10 +372,13 @@ L0:
             Dim myStream As Stream = HttpWebRequest.Create(URL).GetResponse.GetResponseStream()
             Dim dlImage = System.Drawing.Bitmap.FromStream(myStream)
             dlImage.Save(SaveAs)
+            dlImage.Dispose()
             myStream.Flush()
             myStream.Close()
             Exit Sub
 L0:
+            If dlImage IsNot Nothing Then dlImage.Dispose()
+            If myStream IsNot Nothing Then myStream.Close()
             AlbumCoverURL = ""
 
 
@@ -417,8 +425,11 @@ L0:
             myService.Arguments = "-i " & Chr(34) & inFilename & Chr(34) & _
                                     " -y -vn " & argName & " " & Chr(34) & ToFilename & Chr(34)
 
-            Dim p2 As Process = Process.Start(myService)
-            p2.WaitForExit()
+            Using p2 As Process = Process.Start(myService)
+                p2.WaitForExit()
+                ' A failed conversion keeps the source file, and the download ends as failed.
+                If p2.ExitCode <> 0 Then Throw New IOException("The audio conversion failed.")
+            End Using
         End Sub
 
 
@@ -428,7 +439,9 @@ L0:
             Request.Method = "HEAD"
             Request.UserAgent = "Mozilla/4.0 (compatible; MSIE 8.0; Windows NT 6.1; Trident/4.0; GTB6.6; SLCC2; .NET CLR 2.0.50727; .NET CLR 3.5.30729; .NET CLR 3.0.30729; Media Center PC 6.0; .NET4.0C; .NET4.0E; .NET CLR 1.1.4322; FDM)"
             Request.Accept = "image/jpeg, application/x-ms-application, image/gif, application/xaml+xml, image/pjpeg, application/x-ms-xbap, application/vnd.ms-excel, application/vnd.ms-powerpoint, application/msword, */*"
-            GetFileSize = CType(Request.GetResponse(), HttpWebResponse).ContentLength
+            Using Response As HttpWebResponse = Request.GetResponse()
+                GetFileSize = Response.ContentLength
+            End Using
         End Function
 
         Function Encrypt(ByVal Text As String, ByVal Shift As Integer) As String

@@ -74,7 +74,7 @@ Partial Public Class Window1
     Dim loadingUri As Object = New Uri("pack://application:,,,/MelraRo;component/Images/loading.png")
     Dim convertingUri As Object = New Uri("pack://application:,,,/MelraRo;component/Images/stripe.png")
     Dim ID3Uri As Object = New Uri("pack://application:,,,/MelraRo;component/Images/stripe2.png")
-    Dim defaultCoverUri As Object = New Uri("file://default-cdcover.jpg")
+    Dim defaultCoverUri As Object = New Uri(AppPath & "default-cdcover.jpg")
 
     ''''''''''''''''''''''' DOWNLOADING QUEUE '''''''''''''''''''''''''''''''''''''
     Dim downloadUrlQueue As List(Of String) = New List(Of String)
@@ -83,6 +83,10 @@ Partial Public Class Window1
     ''' </summary>
     Private downloadUrlArray() As String
     Private startIndex As Integer
+    ''' <summary>
+    ''' The search API's token for the page that starts at each startIndex.
+    ''' </summary>
+    Private pageTokens As New Dictionary(Of Integer, String)
     Dim previewURL As String
 
 
@@ -198,16 +202,16 @@ Partial Public Class Window1
                 formats(formatCount, 1) = formatUrl
                 videoFormat += formats(formatCount, 0) & "|" & formats(formatCount, 1) & ","
                 formatCount += 1
-                streamIndex = streamIndex + 1
             Next
             ' Drops the trailing comma left by the loop.
             videoFormat = Mid(videoFormat, 1, Len(videoFormat) - 1)
             optimum = FindOptimumVideoFormat(formats)
             videoFormat = formats(optimum, 0)
         Else
-            ' Non-site URLs have no page to parse, so the first result title serves as both artist
-            ' and title, and the URL itself is passed on as the format.
-            infoArtist = ResTitle(0).Content
+            ' Non-site URLs have no page to parse, so the title of the result row that holds the URL
+            ' serves as both artist and title, and the URL itself is passed on as the format.
+            pos = Array.LastIndexOf(ResURL, url)
+            If pos <> -1 Then infoArtist = ResTitle(pos).Content
             videoTitle = infoArtist
             videoFormat = url
         End If
@@ -297,7 +301,8 @@ Partial Public Class Window1
     End Function
 
     ''' <summary>
-    ''' Any failure, including reading e.Result after a failed request, jumps to L0.
+    ''' Any failure, including reading e.Result after a failed request, jumps to L0. A failure
+    ''' after the page was read is shown with its own message.
     ''' </summary>
     Private Sub OpenReadCallback2(ByVal sender As Object, ByVal e As OpenReadCompletedEventArgs)
         On Error GoTo L0
@@ -310,9 +315,10 @@ Partial Public Class Window1
 L0:
         ' On failure the page URL is kept on the slot, the result is dropped from the list and the
         ' user is told.
+        If reader IsNot Nothing Then reader.Close()
         MyDownload(userState(1)).pageURL = userState(0)
         removeFromResList(userState(0))
-        ConnectionErrorMessage()
+        If html Is Nothing Then ConnectionErrorMessage() Else MsgBox(Err.Description, MsgBoxStyle.Critical)
     End Sub
 
     Private Sub ConnectionErrorMessage()

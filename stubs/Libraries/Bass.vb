@@ -39,6 +39,10 @@ Namespace Un4seen.Bass
         Public Shared Function BASS_ChannelStop(ByVal handle As Integer) As Boolean
             Return handle <> 0
         End Function
+
+        Public Shared Function BASS_StreamFree(ByVal handle As Integer) As Boolean
+            Return handle <> 0
+        End Function
     End Class
 
 End Namespace
