@@ -141,12 +141,12 @@ Partial Public Class Window1
                     DownAlbumCover(pathin).Source = bmi
                 Catch ex As Exception
                     ' A cover that can't be decoded gives way to the default one.
-                    DownAlbumCover(pathin).Source = New BitmapImage(New Uri(AppPath & "default-cdcover.jpg"))
+                    DownAlbumCover(pathin).Source = New BitmapImage(defaultCoverUri)
                 End Try
                 bmi.StreamSource.Dispose()
                 System.IO.File.Delete(MyDownload(slot).AlbumCoverURL)
             Else
-                DownAlbumCover(pathin).Source = New BitmapImage(New Uri(AppPath & "default-cdcover.jpg"))
+                DownAlbumCover(pathin).Source = New BitmapImage(defaultCoverUri)
             End If
             ' IsChecked is Nullable(Of Boolean), so an indeterminate box counts as unchecked here.
             If addToiTunesCB.IsChecked = True Then addToiTunes(DownPath(pathin))
