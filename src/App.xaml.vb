@@ -7,7 +7,7 @@ Public Class Application
         Me.mySplashWin.Show()
         ' Later code finds the splash under this key to close it, so both places must use the same
         ' key.
-        Me.Current.Properties("mySplashName") = Me.mySplashWin
+        Current.Properties("mySplashName") = Me.mySplashWin
     End Sub
 
     Friend ReadOnly Property Info As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo

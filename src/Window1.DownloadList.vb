@@ -201,7 +201,7 @@ Partial Public Class Window1
         Else
             m_UltraID3.Read(DownPath(id))
             ' UTF-16 keeps non-Latin characters in the artist, album and title intact.
-            m_UltraID3.ID3v23Tag.Frames.SetTextEncoding(TextEncodingTypes.UTF_16)
+            m_UltraID3.ID3v23Tag.Frames.SetTextEncoding(TextEncodingTypes.UTF16)
             With m_UltraID3.ID3v23Tag
                 .WriteFlag = True
                 .Artist = DownArtist(id).Text

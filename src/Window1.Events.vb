@@ -5,7 +5,7 @@ Imports System.Windows.Media.Imaging
 Imports System.Windows.Media.Animation
 Imports System.Collections.Generic
 Imports Un4seen.Bass
-Imports UltraID3Lib
+Imports HundredMilesSoftware.UltraID3Lib
 Imports System.Web.Script.Serialization
 Imports System.Web
 Imports System.Net

@@ -6,8 +6,8 @@ Imports System.Windows.Markup
 Imports System.Windows.Media.Animation
 Imports System.IO
 Imports System.Web
-Imports Bass.Net
-Imports UltraID3Lib
+Imports Un4seen.Bass
+Imports HundredMilesSoftware.UltraID3Lib
 Imports System.Diagnostics
 Imports System.Xml.Serialization
 

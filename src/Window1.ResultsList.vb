@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Xml
 Imports Un4seen.Bass
-Imports UltraID3Lib
+Imports HundredMilesSoftware.UltraID3Lib
 Imports System.Windows
 Imports System.Web
 Imports System.Windows.Media

@@ -1,4 +1,4 @@
-Imports un4seen.bass
+Imports Un4seen.Bass
 Imports System.Net
 Imports System.Windows
 Imports System.Windows.Controls

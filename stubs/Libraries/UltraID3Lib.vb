@@ -11,11 +11,10 @@ Namespace HundredMilesSoftware.UltraID3Lib
     End Enum
 
     ''' <summary>
-    ''' Values are those of TagLib.StringType. The program uses both spellings of UTF-16.
+    ''' Values are those of TagLib.StringType.
     ''' </summary>
     Public Enum TextEncodingTypes
         UTF16 = 1
-        UTF_16 = 1
     End Enum
 
     Public Class UltraID3
