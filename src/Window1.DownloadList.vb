@@ -74,7 +74,7 @@ Partial Public Class Window1
         AddHandler DownArtist(currentQueueCount).LostFocus, AddressOf editID3Tag
 
         'set background brush
-        Dim brush As Media.Brush = New SolidColorBrush(Color.FromArgb(CByte((128)), CByte((255)), CByte((255)), CByte((255))))
+        Dim brush As Media.Brush = New SolidColorBrush(Color.FromArgb(128, 255, 255, 255))
         DownFilename(currentQueueCount).Background = brush
         DownTitle(currentQueueCount).Background = brush
         DownArtist(currentQueueCount).Background = brush
@@ -92,7 +92,7 @@ Partial Public Class Window1
         DownRemoveBt(currentQueueCount).Width = 22
         DownRemoveBt(currentQueueCount).FontSize = 10
         DownRemoveBt(currentQueueCount).Padding = New Windows.Thickness(0, 0, 0, 0)
-        DownRemoveBt(currentQueueCount).BorderBrush = New SolidColorBrush(Color.FromArgb(CByte((50)), CByte((120)), CByte((120)), CByte((120))))
+        DownRemoveBt(currentQueueCount).BorderBrush = New SolidColorBrush(Color.FromArgb(50, 120, 120, 120))
         DownRemoveBt(currentQueueCount).Tag = currentQueueCount
 
 
@@ -167,7 +167,6 @@ Partial Public Class Window1
         Grid.SetColumn(DownArtist(currentQueueCount), 4)
         Grid.SetColumn(DownTitle(currentQueueCount), 5)
         Grid.SetColumn(DownAlbum(currentQueueCount), 6)
-        Grid.SetColumn(DownAlbum(currentQueueCount), 7)
         DownGrid(currentQueueCount).Children.Add(DownRemoveBt(currentQueueCount))
         DownGrid(currentQueueCount).Children.Add(DownPlayBt(currentQueueCount))
         DownGrid(currentQueueCount).Children.Add(DownAlbumCover(currentQueueCount))

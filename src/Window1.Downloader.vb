@@ -179,9 +179,7 @@ Partial Public Class Window1
 
 
         Private Function isUrlYoutube2(ByVal url As String) As Boolean
-            Dim isYoutube As Boolean = False
-
-            Return isYoutube
+            Return False
         End Function
 
 
@@ -235,7 +233,6 @@ Partial Public Class Window1
                 DownloadImage(AlbumCoverURL, NowPlayingCoverPath)
 
                 Dim myService As ProcessStartInfo = New ProcessStartInfo(prog_dir & "mntge.xml")
-                Dim myProcess As Process = New Process()
                 myService.WindowStyle = ProcessWindowStyle.Hidden
                 myService.UseShellExecute = False
                 myService.CreateNoWindow = True
@@ -278,7 +275,7 @@ L0:
 
             Dim myWebClient As New WebClient()
 
-            Dim searchKey = VideoTitle.ToString.Trim.Replace(" ", "+")
+            Dim searchKey = VideoTitle.Trim.Replace(" ", "+")
             searchKey = removeTextInside(searchKey, "(", ")")
             searchKey = removeTextInside(searchKey, "[", "]")
             searchKey = UrlEncode(searchKey)
@@ -334,10 +331,10 @@ L0:
             Dim myUrl As String = "http://musicbrainz.org/search/textsearch.html?query="
 
             If Artist <> "" Then
-                myUrl = myUrl & SongTitle.ToString.Replace(" ", "+")
+                myUrl = myUrl & SongTitle.Replace(" ", "+")
                 myUrl = myUrl & "+AND+artist%3A" & Artist & "&adv=on"
             Else
-                myUrl = myUrl & VideoTitle.ToString.Replace(" ", "+")
+                myUrl = myUrl & VideoTitle.Replace(" ", "+")
             End If
 
             myUrl = myUrl & "&type=track&limit=1&handlearguments=1"
@@ -418,7 +415,6 @@ L0:
 
 
             Dim myService As ProcessStartInfo = New ProcessStartInfo(prog_dir & "cnlayout.xml")
-            Dim myProcess As Process = New Process()
             myService.UseShellExecute = False
             myService.CreateNoWindow = True
             myService.WindowStyle = ProcessWindowStyle.Hidden

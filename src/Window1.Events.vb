@@ -46,8 +46,7 @@ Partial Public Class Window1
 
     'String function - returns time M:SS
     Function secsToTime(ByVal Seconds As Double) As String
-        Dim ts As New TimeSpan
-        ts = TimeSpan.FromSeconds(Seconds)
+        Dim ts As TimeSpan = TimeSpan.FromSeconds(Seconds)
 
         secsToTime = String.Format("{0:D}:{1:D2}", CInt(Int(ts.TotalMinutes)), ts.Seconds)
     End Function

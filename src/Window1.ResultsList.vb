@@ -55,9 +55,8 @@ Partial Public Class Window1
             ReDim ResProgress(itemsArrayMax)
             ReDim ResLine(itemsArrayMax)
             ReDim ResURL(itemsArrayMax)
-            Dim ratingBrush As New BitmapImage
             ' One ghost bitmap is shared as the background of every rating row.
-            ratingBrush = New BitmapImage(rating_ghostUri)
+            Dim ratingBrush As New BitmapImage(rating_ghostUri)
 
             For j = 0 To itemsArray.Length - 1
                 Dim JarrayValue As Object = itemsArray(j)
@@ -127,7 +126,7 @@ Partial Public Class Window1
                 ResPreviewBt(i).Background = Brushes.Transparent
                 ResPreviewBt(i).BorderBrush = Brushes.Transparent
                 ResPreviewBt(i).Tag = i
-                AddHandler ResPreviewBt(i).Click, AddressOf RespreviewBt_Click
+                AddHandler ResPreviewBt(i).Click, AddressOf ResPreviewBt_Click
 
                 ResGrid(i) = New Grid
                 ResGrid(i).ShowGridLines = False
@@ -210,7 +209,7 @@ Partial Public Class Window1
 
 
 
-    Private Sub RespreviewBt_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+    Private Sub ResPreviewBt_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         stopMp3()
         ' previewURL marks the row being previewed, and -1 means none. Clicking that same row
         ' stops it; clicking another row restores that row's icon and starts the new one.
@@ -222,7 +221,7 @@ Partial Public Class Window1
             previewURL = ResURL(sender.Tag)
             downloadVideo(ResURL(sender.Tag), 0, True)
         Else
-            If sender.Tag() = CurrentPreviewCounter Then
+            If sender.Tag = CurrentPreviewCounter Then
                 LoadingImage.Source = New BitmapImage(previewUri)
                 stopMp3()
                 previewURL = ""

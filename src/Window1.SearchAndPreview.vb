@@ -28,7 +28,6 @@ Partial Public Class Window1
 
     '/////////////////////////////////////////////////////////// VIDEO FORMAT FINDER
     Private Function FindOptimumVideoFormat(ByVal videoArray As Array)
-        Dim videoFormat = -1
         Dim foundVFormat As Integer = -1
         If foundVFormat = -1 Then foundVFormat = searchArray(videoArray, "35")
         If foundVFormat = -1 Then foundVFormat = searchArray(videoArray, "22")
@@ -43,8 +42,7 @@ Partial Public Class Window1
         If foundVFormat = -1 Then foundVFormat = searchArray(videoArray, "18")
         If foundVFormat = -1 Then foundVFormat = 0
 
-        videoFormat = foundVFormat
-        Return videoFormat
+        Return foundVFormat
     End Function
     ''' <summary>
     ''' Compares column 0 of each row of a two-dimensional array. The loop does not stop, so the
@@ -77,7 +75,6 @@ Partial Public Class Window1
         Dim ProcessInfo As ProcessStartInfo
         Dim Process As Process
         ProcessInfo = New ProcessStartInfo(AppPath & "cnlayout.xml")
-        Process = New Process()
         ProcessInfo.UseShellExecute = False
         ProcessInfo.WindowStyle = ProcessWindowStyle.Hidden
         ProcessInfo.CreateNoWindow = True
@@ -291,8 +288,7 @@ Partial Public Class Window1
         Return result
     End Function
     Private Function isUrlYoutube(ByVal url As String) As Boolean
-        Dim result As Boolean = False
-        Return result
+        Return False
     End Function
 
     '/////////////////////////////////////////////////////////////  VARIOS MOTORES DE BÚSQ
@@ -325,8 +321,7 @@ Partial Public Class Window1
             ReDim ResLine(20 + startIndex)
             ReDim ResURL(20 + startIndex)
 
-            Dim ratingGhostBi As New BitmapImage
-            ratingGhostBi = New BitmapImage(rating_ghostUri)
+            Dim ratingGhostBi As New BitmapImage(rating_ghostUri)
 
             If xml = "" Then
                 MessageBox.Show("No results found. Try a different search.")

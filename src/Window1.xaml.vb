@@ -193,10 +193,8 @@ Partial Public Class Window1
             formatCount = 0
             videoFormat = ""
             For streamIndex = 0 To UBound(streams, 1)
-                itag = ""
-                itag = ""
                 streams(streamIndex) &= "\u0026"
-                itag = FindInText(1, streams(streamIndex).ToString(), "itag=", "\u0026")
+                itag = FindInText(1, streams(streamIndex), "itag=", "\u0026")
                 formatUrl = ""
                 formats(formatCount, 0) = itag
                 formats(formatCount, 1) = formatUrl
