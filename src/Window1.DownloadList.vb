@@ -302,7 +302,7 @@ Partial Public Class Window1
         Dim isDownloading As Boolean = False
         i = 0
         ' All three download slots are checked for this URL.
-        Do While (i < 3)
+        Do While (i < numdownloads)
             If (MyDownload(i).pageURL = removedUrl) Then
                 isDownloading = True
             End If

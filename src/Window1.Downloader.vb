@@ -73,7 +73,7 @@ Partial Public Class Window1
                 isComplete = False
                 isDownloading = True
 
-                Dim NumParts As Integer = 4
+                Dim NumParts As Integer = numsegments - 1
                 If isUrlYoutube2(pageURL) Then
                     VideoCode = runExe2(pageURL, "-g -f " & VideoCode)
                 Else
@@ -92,7 +92,7 @@ Partial Public Class Window1
                 Dim partsize As Double = Int(filesize / 4)
                 If isSegmentedAllow And (filesize > partsize) Then filesize = partsize
 
-                Dim SinglePartSize As Integer = Math.Ceiling(filesize / 5)
+                Dim SinglePartSize As Integer = Math.Ceiling(filesize / numsegments)
 
 
                 If filesize < 5 Then System.Windows.MessageBox.Show("File error or file too small.") : isDownloading = False : Return False
@@ -130,7 +130,7 @@ Partial Public Class Window1
 
                 If Success Then
                     'Join files
-                    JoinFile(SaveAs, 5)
+                    JoinFile(SaveAs, numsegments)
                     'Make mp3 file with id3 tags
                     downloadSegmentedComplete()
                     isComplete = True

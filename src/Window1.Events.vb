@@ -78,7 +78,7 @@ Partial Public Class Window1
 
     Private Sub triggerDownload()
         Dim freeSlot As Integer = -1, i
-        For i = 0 To 2
+        For i = 0 To numdownloads - 1
             'find a free slot
             If MyDownload(i).isDownloading = False Then
                 freeSlot = i
@@ -101,7 +101,7 @@ Partial Public Class Window1
     Private Sub Window1_Closing(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         WriteSettings()
         Dim i
-        For i = 0 To 2
+        For i = 0 To numdownloads - 1
             MyDownload(i).Success = False
         Next
         Environment.Exit(0)
@@ -146,7 +146,7 @@ Partial Public Class Window1
         End If
 
         ServicePointManager.DefaultConnectionLimit = 30
-        For i As Integer = 0 To 2
+        For i As Integer = 0 To numdownloads - 1
             MyDownload(i) = New DownloadSegmentedClass
         Next i
 
@@ -283,7 +283,7 @@ Partial Public Class Window1
         frame += 1
         frame = frame Mod 8
         Dim i
-        For i = 0 To 2
+        For i = 0 To numdownloads - 1
             If MyDownload(i).Percent > 0 And MyDownload(i).isDownloading And MyDownload(i).Success = True Then
 
                 Dim m As Integer = Array.LastIndexOf(downloadUrlArray, MyDownload(i).pageURL)
@@ -325,7 +325,7 @@ Partial Public Class Window1
     End Sub
 
     Private Sub Window1_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-        Title = "MelraRo v4.5"
+        Title = "MelraRo v" & version
         Dim oTmr As New System.Windows.Threading.DispatcherTimer(System.Windows.Threading.DispatcherPriority.Send)
         AddHandler oTmr.Tick, AddressOf onTimer
         oTmr.Interval = New TimeSpan(0, 0, 0, 0, 120)

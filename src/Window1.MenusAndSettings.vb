@@ -133,7 +133,7 @@ Partial Public Class Window1
                     Exit Sub
                 End If
             ElseIf e.UserState = True Then
-                MsgBox("You have the latest version of MelraRo (v 4.5)", , "MelraRo")
+                MsgBox("You have the latest version of MelraRo (v " & version & ")", , "MelraRo")
             End If
         End If
     End Sub

@@ -283,7 +283,7 @@ Partial Public Class Window1
         Dim isDuringDownload As Boolean = False
         ' Expects exactly three download slots, 0 to 2. A URL already in a slot is stopped and
         ' marked failed rather than taken out of the queue.
-        For i = 0 To 2
+        For i = 0 To numdownloads - 1
             If MyDownload(i).pageURL = url Then
                 isDuringDownload = True
                 MyDownload(i).Success = False
