@@ -74,10 +74,10 @@ Partial Public Class Window1
                 isDownloading = True
 
                 Dim NumParts As Integer = numsegments - 1
-                If isUrlYoutube2(pageURL) Then
-                    VideoCode = runExe2(pageURL, "-g -f " & VideoCode)
+                If isUrlYoutube(pageURL) Then
+                    VideoCode = runExe(pageURL, "-g -f " & VideoCode)
                 Else
-                    VideoCode = runExe2(pageURL, "-g")
+                    VideoCode = runExe(pageURL, "-g")
                 End If
 
                 Dim response As String
@@ -150,7 +150,7 @@ Partial Public Class Window1
 
         End Function
 
-        Public Function runExe2(ByVal pageUrl As String, ByVal arg As String) As String
+        Public Function runExe(ByVal pageUrl As String, ByVal arg As String) As String
             Dim myProcess As New Process()
             Dim pos = pageUrl.IndexOf("list=")
             If pos <> -1 Then
@@ -178,7 +178,7 @@ Partial Public Class Window1
         End Function
 
 
-        Private Function isUrlYoutube2(ByVal url As String) As Boolean
+        Private Function isUrlYoutube(ByVal url As String) As Boolean
             Return False
         End Function
 
@@ -324,7 +324,7 @@ L0:
             Return e
         End Function
 
-        Private Sub queryMusicBraiz()
+        Private Sub queryMusicBrainz()
             On Error GoTo L0
             Dim myWebClient = New WebClient()
 

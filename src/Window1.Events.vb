@@ -121,11 +121,11 @@ Partial Public Class Window1
 
     Private Sub Window1_Initialized(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Initialized
 
-        Dim exepath As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\MelraRo"
-        If My.Computer.FileSystem.DirectoryExists(exepath) = False Then
-            My.Computer.FileSystem.CreateDirectory(exepath)
+        Dim dataPath As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\MelraRo"
+        If My.Computer.FileSystem.DirectoryExists(dataPath) = False Then
+            My.Computer.FileSystem.CreateDirectory(dataPath)
         End If
-        System.IO.Directory.SetCurrentDirectory(exepath)
+        System.IO.Directory.SetCurrentDirectory(dataPath)
 
         'Instantiate var
         Serial = ReadSerial()

@@ -47,7 +47,7 @@ Partial Public Class Window1
         End Try
     End Sub
 
-    Private Sub MenuBuy_Help(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuBuy.Click
+    Private Sub MenuBuy_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MenuBuy.Click
         System.Diagnostics.Process.Start("http://www.songseeker.example/buy.asp?refID=program")
     End Sub
 
@@ -141,8 +141,8 @@ Partial Public Class Window1
     Sub WriteSettings()
         On Error Resume Next
         'first the save path
-        Dim srcStream As New FileStream("settings.txt", FileMode.Create, FileAccess.ReadWrite)
-        Dim binWriter As New StreamWriter(srcStream)
+        Dim settingsFile As New FileStream("settings.txt", FileMode.Create, FileAccess.ReadWrite)
+        Dim binWriter As New StreamWriter(settingsFile)
         'version number
         binWriter.WriteLine("MelraRo 1.0")
         'SaveFolder location
@@ -156,8 +156,8 @@ Partial Public Class Window1
 
     Sub ReadSettings()
         Try
-            Dim binReader As New FileStream("settings.txt", FileMode.Open, FileAccess.Read)
-            Dim trgStream As New StreamReader(binReader)
+            Dim settingsFile As New FileStream("settings.txt", FileMode.Open, FileAccess.Read)
+            Dim trgStream As New StreamReader(settingsFile)
 
             If trgStream.ReadLine <> "MelraRo 1.0" Then MsgBox("Wrong settings file. Using defaults.") : trgStream.Close() : Exit Sub
 

@@ -59,11 +59,11 @@ Partial Public Class Window1
             Dim ratingBrush As New BitmapImage(rating_ghostUri)
 
             For j = 0 To itemsArray.Length - 1
-                Dim JarrayValue As Object = itemsArray(j)
-                Dim raritemsObject As Object = JarrayValue("snippet")
-                Dim raritemsID As Object = JarrayValue("id")
-                Dim videoURL As Object = "https://www.youtube.com/watch?v=" & raritemsID("videoId")
-                Dim title As Object = dosfilter(raritemsObject("title"))
+                Dim item As Object = itemsArray(j)
+                Dim snippet As Object = item("snippet")
+                Dim itemId As Object = item("id")
+                Dim videoURL As Object = "https://www.youtube.com/watch?v=" & itemId("videoId")
+                Dim title As Object = dosfilter(snippet("title"))
 
                 ResID(i) = New Label
                 ' The shown number continues across pages because i starts at startIndex.
@@ -294,16 +294,16 @@ Partial Public Class Window1
             downloadUrlQueue.Remove(url)
         End If
         ' -1 means the URL is not on the current page, so there is no row to reset.
-        Dim resuri As Integer = Array.LastIndexOf(ResURL, url)
-        If Not resuri = -1 Then
-            changeBGtoOriginal(ResGrid(resuri), Nothing)
-            ResDownloadBt(resuri).IsEnabled = True
-            ResDownloadBt(resuri).Content = "Download"
+        Dim row As Integer = Array.LastIndexOf(ResURL, url)
+        If Not row = -1 Then
+            changeBGtoOriginal(ResGrid(row), Nothing)
+            ResDownloadBt(row).IsEnabled = True
+            ResDownloadBt(row).Content = "Download"
         End If
 
-        resuri = Array.LastIndexOf(downloadUrlArray, url)
+        row = Array.LastIndexOf(downloadUrlArray, url)
         ' The URL is also dropped from the download list if it is there.
-        If Not resuri = -1 Then removeFromDownList(resuri)
+        If Not row = -1 Then removeFromDownList(row)
 
     End Sub
 

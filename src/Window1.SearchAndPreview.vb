@@ -103,26 +103,26 @@ Partial Public Class Window1
     Sub downloadComplete(ByVal slot As Integer)
         ' Either lookup can give -1, because the results list is rebuilt on every search. Each
         ' part below is done only for a list that still holds the URL.
-        Dim slota As Integer = Array.LastIndexOf(ResURL, MyDownload(slot).pageURL)
-        Dim pathin As Integer = Array.LastIndexOf(downloadUrlArray, MyDownload(slot).pageURL)
-        If slota <> -1 Then
-            changeBGtoDownloaded(ResGrid(slota), Nothing)
-            ResDownloadBt(slota).Content = "OK!"
-            ResDownloadBt(slota).IsEnabled = False
+        Dim resultRow As Integer = Array.LastIndexOf(ResURL, MyDownload(slot).pageURL)
+        Dim downloadRow As Integer = Array.LastIndexOf(downloadUrlArray, MyDownload(slot).pageURL)
+        If resultRow <> -1 Then
+            changeBGtoDownloaded(ResGrid(resultRow), Nothing)
+            ResDownloadBt(resultRow).Content = "OK!"
+            ResDownloadBt(resultRow).IsEnabled = False
         End If
-        If pathin <> -1 Then
+        If downloadRow <> -1 Then
             ' Overwrites any file already at the destination path.
-            My.Computer.FileSystem.MoveFile(MyDownload(slot).SaveAs & MyDownload(slot).audioFormat, DownPath(pathin), True)
-            changeBGtoDownloaded(DownGrid(pathin), Nothing)
-            changeBGtoDownloaded(DownFilename(pathin), Nothing)
-            DownCompleted(pathin) = True
-            DownPlayBt(pathin).IsEnabled = True
-            DownTitle(pathin).Text = MyDownload(slot).SongTitle
-            DownArtist(pathin).Text = MyDownload(slot).Artist
-            DownAlbum(pathin).Text = MyDownload(slot).Album
-            DownTitle(pathin).IsEnabled = True
-            DownArtist(pathin).IsEnabled = True
-            DownAlbum(pathin).IsEnabled = True
+            My.Computer.FileSystem.MoveFile(MyDownload(slot).SaveAs & MyDownload(slot).audioFormat, DownPath(downloadRow), True)
+            changeBGtoDownloaded(DownGrid(downloadRow), Nothing)
+            changeBGtoDownloaded(DownFilename(downloadRow), Nothing)
+            DownCompleted(downloadRow) = True
+            DownPlayBt(downloadRow).IsEnabled = True
+            DownTitle(downloadRow).Text = MyDownload(slot).SongTitle
+            DownArtist(downloadRow).Text = MyDownload(slot).Artist
+            DownAlbum(downloadRow).Text = MyDownload(slot).Album
+            DownTitle(downloadRow).IsEnabled = True
+            DownArtist(downloadRow).IsEnabled = True
+            DownAlbum(downloadRow).IsEnabled = True
 
             If MyDownload(slot).AlbumCoverURL <> "" Then
                 Dim bmi As New BitmapImage
@@ -135,18 +135,18 @@ Partial Public Class Window1
                 Try
                     bmi.EndInit()
                     bmi.Freeze()
-                    DownAlbumCover(pathin).Source = bmi
+                    DownAlbumCover(downloadRow).Source = bmi
                 Catch ex As Exception
                     ' A cover that can't be decoded gives way to the default one.
-                    DownAlbumCover(pathin).Source = New BitmapImage(defaultCoverUri)
+                    DownAlbumCover(downloadRow).Source = New BitmapImage(defaultCoverUri)
                 End Try
                 bmi.StreamSource.Dispose()
                 System.IO.File.Delete(MyDownload(slot).AlbumCoverURL)
             Else
-                DownAlbumCover(pathin).Source = New BitmapImage(defaultCoverUri)
+                DownAlbumCover(downloadRow).Source = New BitmapImage(defaultCoverUri)
             End If
             ' IsChecked is Nullable(Of Boolean), so an indeterminate box counts as unchecked here.
-            If addToiTunesCB.IsChecked = True Then addToiTunes(DownPath(pathin))
+            If addToiTunesCB.IsChecked = True Then addToiTunes(DownPath(downloadRow))
         End If
         ' Runs whether or not either lookup matched, so the slot is always reset before the next
         ' download is triggered.
@@ -179,13 +179,13 @@ Partial Public Class Window1
         Dim slot As Integer
         slot = Array.LastIndexOf(ResURL, previewURL)
         If slot <> -1 Then
-            Dim stopImg = New Image
-            stopImg.Source = New BitmapImage(loadingUri)
-            stopImg.Stretch = Stretch.Fill
+            Dim loadingImg = New Image
+            loadingImg.Source = New BitmapImage(loadingUri)
+            loadingImg.Stretch = Stretch.Fill
             ' The bar grows with the bytes received: 500,000 bytes gives 8 px, and the 1,000,000
             ' byte cap gives 16 px inside the 22 px button.
-            stopImg.Width = Int((16 * e.BytesReceived) / 1000000)
-            ResPreviewBt(slot).Content = stopImg
+            loadingImg.Width = Int((16 * e.BytesReceived) / 1000000)
+            ResPreviewBt(slot).Content = loadingImg
             ResPreviewBt(slot).HorizontalContentAlignment = Windows.HorizontalAlignment.Left
         End If
         ' The preview is only the first ~1,000,000 bytes. Cancelling at that point still raises

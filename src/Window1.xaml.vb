@@ -146,8 +146,8 @@ Partial Public Class Window1
         If isUrlYoutube(url) Then
             Dim client As New WebClient
             Dim pageUri As New Uri(url)
-            AddHandler client.OpenReadCompleted, AddressOf OpenReadCallback2
-            ' Slots 0..2 carry url, freeSlot and Preview. OpenReadCallback2 reads them back by
+            AddHandler client.OpenReadCompleted, AddressOf OpenReadCallback
+            ' Slots 0..2 carry url, freeSlot and Preview. OpenReadCallback reads them back by
             ' these indexes.
             Dim userState(3) As Object
             userState(0) = url
@@ -302,7 +302,7 @@ Partial Public Class Window1
     ''' Any failure, including reading e.Result after a failed request, jumps to L0. A failure
     ''' after the page was read is shown with its own message.
     ''' </summary>
-    Private Sub OpenReadCallback2(ByVal sender As Object, ByVal e As OpenReadCompletedEventArgs)
+    Private Sub OpenReadCallback(ByVal sender As Object, ByVal e As OpenReadCompletedEventArgs)
         On Error GoTo L0
         Dim userState As Object = e.UserState
         Dim reader As New IO.StreamReader(e.Result)
